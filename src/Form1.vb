@@ -2,7 +2,7 @@ Public Class Form1
 #Region "Declarations"
     Private Declare Function InstallHook Lib "MouseRestric.dll" (ByVal HookType As Integer, ByVal hwnd As Integer, ByVal left As Integer, ByVal Top As Integer, ByVal Right As Integer, ByVal Bottom As Integer) As Integer
     Private Declare Function UnHook Lib "MouseRestric.dll" () As Integer
-    Private WM_MOUSE_LL As Object = 14
+    Private Const WH_MOUSE_LL As Integer = 14
     Private Command_String As String
     Private Left_String As String
     Private Top_String As String
@@ -64,7 +64,7 @@ Public Class Form1
             End
         End If
 
-        InstallHook(WM_MOUSE_LL, 0, Left_Integer, Top_Integer, Right_Integer, Bottom_Integer)
+        InstallHook(WH_MOUSE_LL, 0, Left_Integer, Top_Integer, Right_Integer, Bottom_Integer)
         Exit Sub
 Stop_There:
         End
