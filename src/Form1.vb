@@ -43,22 +43,22 @@ Public Class Form1
         Right_String = Command_String.Substring(20, 5)
         Bottom_String = Command_String.Substring(25, 5)
 
-        If IsNumeric(Left_String) = True Then
+        If IsNumeric(Left_String) Then
             Left_Integer = CInt(Left_String)
         Else
             End
         End If
-        If IsNumeric(Top_String) = True Then
+        If IsNumeric(Top_String) Then
             Top_Integer = CInt(Top_String)
         Else
             End
         End If
-        If IsNumeric(Right_String) = True Then
+        If IsNumeric(Right_String) Then
             Right_Integer = CInt(Right_String)
         Else
             End
         End If
-        If IsNumeric(Bottom_String) = True Then
+        If IsNumeric(Bottom_String) Then
             Bottom_Integer = CInt(Bottom_String)
         Else
             End
